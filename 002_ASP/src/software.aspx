@@ -1,0 +1,1 @@
+<%@ Page Language="VB" AutoEventWireup="false" CodeFile="software.aspx.vb" Inherits="software" ValidateRequestMode="Disabled" %>
