@@ -244,9 +244,9 @@ Partial Class software
                 Try
                     Dim signSoftware = _license.enableSignSoftware
                     BuildPhoneSfx(_compileOutput, _setupIcon, _OutputAspx, False, _apr,
-                                  _organizationName, _setupTemplate, _setupTemplateSoftwareType, request_phoneGUID,
+                                  _softwareFolder, _setupTemplate, _setupTemplateSoftwareType, request_phoneGUID,
                                   brandName, _setupIsBrand, _phoneDisplayName, _fileName, paramsSIP_params,
-                                  OutputSotwareType.huge_bin, signSoftware)
+                                  OutputSotwareType.EXE, signSoftware)
                     If _compileOutput > "" Then
                         'Error while compiling brand
                         ResponseErrorXML(ResponseErrorType.Error_while_compiling_brand, acsLogSave, acsLogSaveFolder, _compileOutput)

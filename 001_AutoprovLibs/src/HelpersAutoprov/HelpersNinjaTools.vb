@@ -19,7 +19,7 @@ Public Class HelpersNinjaTools
         End Try
 
         If comTools Is Nothing Then
-            comTools = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("019C2D47-7B0B-4BBD-8EFB-A2A2B021215B"))), NinjaTools.NinjaComTools)
+            comTools = New NinjaTools.NinjaComTools()
             Try
                 Web.HttpContext.Current.Application("Application_NinjaToolsHelper") = comTools
             Catch ex As Exception

@@ -177,7 +177,6 @@ Namespace ASP
             MyBase.FrameworkInitialize()
             Me.__BuildControlTree(Me)
             Me.AddWrappedFileDependencies(__fileDependencies)
-            Me.ValidateRequestMode = Global.System.Web.UI.ValidateRequestMode.Disabled
         End Sub
 
         <DebuggerNonUserCode()>

@@ -80,5 +80,36 @@ Namespace AutoprovLibs.v2
             End Function
 
         End Class
+
+        Public Class Licensing
+            ' Renames the phone id (and its MD5) of the phone row with this GUID.
+            Public Shared Function UpdatePhoneID(phoneGUID As String, newPhoneId As String) As Boolean
+                Dim fieldValues As New List(Of SQL2.FieldValue)
+                fieldValues.Add(New SQL2.FieldValue("PhoneId", newPhoneId))
+                fieldValues.Add(New SQL2.FieldValue("MD5", Crypt.MD5.MD5Hash(newPhoneId)))
+                Return SQL2.SaveRow(dbt.LicenseCodesPhoneIDs, fieldValues, "GUID", phoneGUID, False)
+            End Function
+
+            ' Renames every phone row of this license key that has the old phone id.
+            Public Shared Function UpdatePhoneID(licenseKey As String, oldPhoneId As String, newPhoneId As String) As Boolean
+                Dim sCriteria As String = String.Format("LicenseKey='{0}' AND PhoneId='{1}'", Replace(licenseKey, "'", "''"), Replace(oldPhoneId, "'", "''"))
+                Dim result As Boolean = False
+                For Each row As DataRow In SQL2.SELECT_FROM_TABLE(dbt.LicenseCodesPhoneIDs, sCriteria, "").Rows
+                    result = UpdatePhoneID(CStr(row("GUID")), newPhoneId)
+                Next
+                Return result
+            End Function
+        End Class
+
+        Public Class DB
+            Public Class Files
+                Public Shared Function GetFiles(schemeGUID As String, activeOnly As Boolean) As List(Of Structures.DB.File)
+                    Dim sCriteria As String = String.Format("SchemeGUID='{0}'", Replace(schemeGUID, "'", "''"))
+                    If activeOnly Then sCriteria &= " AND active=1 AND Deleted=0"
+                    Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(dbt.Files, sCriteria, "FileName")
+                    Return Data.DataTableToList(Of Structures.DB.File)(dt)
+                End Function
+            End Class
+        End Class
     End Class
 End Namespace

@@ -155,7 +155,7 @@ Namespace AutoprovLibs.v2
                     Next
 
                     Dim defaultICOPath As String = ""
-                    Dim icoNinja As Structures.DB.File = schemeFiles.Find(Function(x) x.FileName.EndsWith(".ico", True, Globalization.CultureInfo.InvariantCulture))
+                    Dim icoNinja As Structures.DB.File = schemeFiles.Find(Function(x) x.FileName.EndsWith(".ico", True, System.Globalization.CultureInfo.InvariantCulture))
                     Dim icoNinjaBytes As Byte()
 
                     If (icoNinja Is Nothing) Then
