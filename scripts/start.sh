@@ -1,10 +1,11 @@
 #!/usr/bin/env bash
 # Starts MariaDB (with the schema), the licensing stand-in, fastcgi-mono-server4 and nginx for the site,
-# all on 127.0.0.1, from the build output (dotnet build Security.slnx). Everything lives in run/:
+# all on 127.0.0.1, after building everything (Security.slnx). Everything lives in run/:
 # run/site = site root, run/data = working directory (every C:\NinjaAutoprovAppData\... path is a plain name there).
 # Leaves them running with their pids in run/; scripts/stop.sh stops them.
 set -e
 cd "$(dirname "$0")/.."
+dotnet build Security.slnx -nologo -v q > /dev/null || { echo "The build failed: dotnet build Security.slnx" >&2; exit 1; }
 run=$(pwd)/run
 DB_PORT=${DB_PORT:-33061} SITE_PORT=${SITE_PORT:-8088} FASTCGI_PORT=${FASTCGI_PORT:-9123} LICENSING_PORT=${LICENSING_PORT:-8089}
 app='C:\NinjaAutoprovAppData\'

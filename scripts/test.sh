@@ -3,7 +3,6 @@
 set -o pipefail
 cd "$(dirname "$0")/.."
 root=$(pwd)
-dotnet build Security.slnx -nologo -v q || exit 1
 for v in 8.4.2 8.5.1; do
   dotnet build stubs/SetupTemplate -nologo -v q -p:Version=$v -o run/templates/$v || exit 1
 done

@@ -14,8 +14,9 @@ Module Program
                 ctx.Request.InputStream.CopyTo(body)
                 Dim request As DataSet = Data.DeserializeObject(err, body.ToArray(), salt)
                 Select Case If(err = "", CInt(request.Tables("Data").Rows(0)("RequestType")), 0)
-                    Case 4 : answer = Data.SerializeObject(err, New DataTable("LicenseCodes"), salt) ' no licence codes
-                    Case 5 : answer = AutoprovLibs.v1.KeyRequester.BuildResponse(salt, 5, False, "", False) ' no licence code created
+                    Case HelpersAutoprov.Enums.ServiceRequestType.GetLicenseCodes : answer = Data.SerializeObject(err, New DataTable("LicenseCodes"), salt) ' no licence codes
+                    Case HelpersAutoprov.Enums.ServiceRequestType.CreateLicenseCode
+                        answer = AutoprovLibs.v1.KeyRequester.BuildResponse(salt, HelpersAutoprov.Enums.ServiceRequestType.CreateLicenseCode, False, "", False) ' no licence code created
                 End Select
             Catch
             End Try
