@@ -116,7 +116,8 @@ Public Class SetupTests
         Dim apr As Byte() = {1, 2, 3}
         Dim template As String = Path.Combine(Templates, "Tpl_8.4.2.exe")
         For i As Integer = 1 To 2
-            Assert.True(Setup.BuildPhoneSfx(err, exe, name, False, apr, Setups, template, 8004002, guid, "Tpl", False, "Phone", "Arch", "", Setup.OutputSotwareType.NotSet, False), err)
+            Assert.True(Setup.BuildPhoneSfx(err, exe, name, False, apr, Setups, template, 8004002, guid, "Tpl", False, "Phone", "Arch",
+                                            "\CompilerValue\Deployment=2" & vbCrLf & "\CompilerValue\NoDesktopICOs=1", Setup.OutputSotwareType.NotSet, False), err)
             Threading.Thread.Sleep(1100)
         Next
         ' Linux takes the Windows path as one file name, beside the scheme's folder
@@ -125,6 +126,8 @@ Public Class SetupTests
         Assert.Equal(folder & "8.4.2___8.4.2.0___Arch.exe", files(0))
         Assert.Matches("8\.4\.2___8\.4\.2\.0___Arch_\d{14}\.exe$", files(1))
         Assert.Equal({"Phone.apr", "Phone.exe"}, Entries(File.ReadAllBytes(files(0))).OrderBy(Function(x) x))
+        Dim exeBytes As Byte() = File.ReadAllBytes(files(0)) ' the run parameters stand in the exe as UTF-16 text
+        Assert.Contains("/verysilent /mergetasks=""!desktopicon, !quicklaunchicon""", Encoding.Unicode.GetString(exeBytes) & Encoding.Unicode.GetString(exeBytes, 1, exeBytes.Length - 1))
 
         Assert.False(Setup.BuildPhoneSfx(err, exe, name, False, Nothing, Setups, template, 0, guid, "Tpl", False, "Phone", "Arch", "", Setup.OutputSotwareType.EXE, False))
         Assert.Equal("APR buffer is empty!", err)
@@ -141,10 +144,14 @@ Public Class SetupTests
         Dim certificate As String = Path.Combine("C:\NinjaAutoprovAppData\", "commodo_codesigning_2014.pfx")
         Dim config = AutoprovLibs.v2.Config.GetConfig(True)
         config.LogSoftwareSign = True
+        config.LogSoftwarePatchInfo = True
         AutoprovLibs.v2.Config.SaveConfig(config)
         File.WriteAllText(certificate, "certificate")
         File.Delete("C:\NinjaAutoprovAppData\software_sign.log")
+        File.Delete("C:\NinjaAutoprovAppData\software_patch_version.log")
         Try
+            Setup.PatchSoftwareInfo("setup file.exe", "8.5.1", "8.5.1", "Phone", "Phone", "Phone")
+            Assert.False(File.Exists("C:\NinjaAutoprovAppData\software_patch_version.log"))
             Setup.SignSoftware("setup file.exe")
             Assert.Contains("arguments: sign /v /f " & certificate & " /p CERTIFICATE_PASSWORD", File.ReadAllText("C:\NinjaAutoprovAppData\software_sign.log"))
             File.Delete(certificate)
@@ -152,6 +159,7 @@ Public Class SetupTests
         Finally
             File.Delete(certificate)
             config.LogSoftwareSign = False
+            config.LogSoftwarePatchInfo = False
             AutoprovLibs.v2.Config.SaveConfig(config)
         End Try
     End Sub
