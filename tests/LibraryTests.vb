@@ -3,6 +3,7 @@ Imports System.Web
 Imports AutoprovLibs
 Imports AutoprovLibs.v1
 Imports AutoprovLibs.v2
+Imports AutoprovLibs.v2.Database
 Imports AutoprovLibs.v2.Structures
 
 ' Configuration, lookups, licence codes and device polls, each from its public call.
@@ -55,6 +56,18 @@ Public Class LibraryTests
         Dim group As String = NewRow("ninja_groups", "Params", "g=1")
         Assert.Equal("g=1", Queries.Params.GetGroupParams(group))
         Assert.Equal("b=2", Queries.Params.GetParams(guid, "", ParamsTypes.Non_Standard_Parameters, MessageTypes.All))
+    End Sub
+
+    <Fact>
+    Public Sub Values_with_a_backslash_and_a_quote_are_found_as_stored()
+        Dim value As String = "a\'b" & Common.NewGUID(6)
+        NewRow("ninja_params", "SchemeGUID", value, "paramsType", 1, "Params", "p=1")
+        Assert.Equal("p=1", Queries2.XWCG.getParams(value, "", ParamsTypes.Non_Standard_Parameters, MessageTypes.All)("Params"))
+        NewRow("ninja_files", "SchemeGUID", value, "FileName", "f.txt")
+        Assert.Equal("f.txt", Queries.DB.Files.GetFiles(value, True).Single().FileName)
+        Dim phone As String = NewRow("ninja_keys_license_codes_phoneids", "LicenseKey", value, "PhoneId", value)
+        Assert.True(Queries.Licensing.UpdatePhoneID(value, value, "c\'d"))
+        Assert.Equal("c\'d", SQL2.SELECT_ROW_FROM_TABLE("ninja_keys_license_codes_phoneids", "GUID=@p0", True, phone)("PhoneId"))
     End Sub
 
     <Fact>

@@ -36,8 +36,9 @@ Namespace HelpersObnorelPublic
             Return If(criteria > "", " WHERE " & criteria, "")
         End Function
 
-        Public Shared Function SELECT_FROM_TABLE(table As String, criteria As String, orderBy As String) As DataTable
-            Return Run(String.Format("SELECT * FROM {0}{1}{2}", table, Where(criteria), If(orderBy > "", " ORDER BY " & orderBy, "")), Nothing,
+        ' values: those of the criteria, written there as @p0, @p1, ...
+        Public Shared Function SELECT_FROM_TABLE(table As String, criteria As String, orderBy As String, ParamArray values() As Object) As DataTable
+            Return Run(String.Format("SELECT * FROM {0}{1}{2}", table, Where(criteria), If(orderBy > "", " ORDER BY " & orderBy, "")), values,
                        Function(cmd)
                            Dim dt As New DataTable(table)
                            Call New MySqlDataAdapter(cmd).Fill(dt)
@@ -46,8 +47,8 @@ Namespace HelpersObnorelPublic
         End Function
 
         ' firstRow: the first of several matching rows; otherwise a row only when exactly one matches
-        Public Shared Function SELECT_ROW_FROM_TABLE(table As String, criteria As String, firstRow As Boolean) As DataRow
-            Dim dt = SELECT_FROM_TABLE(table, criteria, "")
+        Public Shared Function SELECT_ROW_FROM_TABLE(table As String, criteria As String, firstRow As Boolean, ParamArray values() As Object) As DataRow
+            Dim dt = SELECT_FROM_TABLE(table, criteria, "", values)
             If dt.Rows.Count = 1 OrElse (firstRow AndAlso dt.Rows.Count > 0) Then Return dt.Rows(0)
             Return Nothing
         End Function

@@ -92,9 +92,8 @@ Namespace AutoprovLibs.v2
 
             ' Renames every phone row of this license key that has the old phone id.
             Public Shared Function UpdatePhoneID(licenseKey As String, oldPhoneId As String, newPhoneId As String) As Boolean
-                Dim sCriteria As String = String.Format("LicenseKey='{0}' AND PhoneId='{1}'", Replace(licenseKey, "'", "''"), Replace(oldPhoneId, "'", "''"))
                 Dim result As Boolean = False
-                For Each row As DataRow In SQL2.SELECT_FROM_TABLE(dbt.LicenseCodesPhoneIDs, sCriteria, "").Rows
+                For Each row As DataRow In SQL2.SELECT_FROM_TABLE(dbt.LicenseCodesPhoneIDs, "LicenseKey=@p0 AND PhoneId=@p1", "", licenseKey, oldPhoneId).Rows
                     result = UpdatePhoneID(CStr(row("GUID")), newPhoneId)
                 Next
                 Return result
@@ -104,9 +103,9 @@ Namespace AutoprovLibs.v2
         Public Class DB
             Public Class Files
                 Public Shared Function GetFiles(schemeGUID As String, activeOnly As Boolean) As List(Of Structures.DB.File)
-                    Dim sCriteria As String = String.Format("SchemeGUID='{0}'", Replace(schemeGUID, "'", "''"))
+                    Dim sCriteria As String = "SchemeGUID=@p0"
                     If activeOnly Then sCriteria &= " AND active=1 AND Deleted=0"
-                    Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(dbt.Files, sCriteria, "FileName")
+                    Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(dbt.Files, sCriteria, "FileName", schemeGUID)
                     Return Data.DataTableToList(Of Structures.DB.File)(dt)
                 End Function
             End Class

@@ -19,8 +19,8 @@ Namespace AutoprovLibs.v2.Database
             ''' The active params row of this scheme, params type and message type, or Nothing.
             ''' </summary>
             Public Shared Function getParams(schemeGUID As String, lcid As String, paramsType As AutoprovConsts.ParamsTypes, messageType As AutoprovConsts.MessageTypes) As DataRow
-                Dim sCriteria As String = String.Format("active=1 AND Deleted=0 AND SchemeGUID='{0}' AND paramsType={1} AND messageType={2}", Replace(schemeGUID, "'", "''"), CInt(paramsType), CInt(messageType))
-                Return SQL2.SELECT_ROW_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), sCriteria, True)
+                Dim sCriteria As String = "active=1 AND Deleted=0 AND SchemeGUID=@p0 AND paramsType=@p1 AND messageType=@p2"
+                Return SQL2.SELECT_ROW_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), sCriteria, True, schemeGUID, CInt(paramsType), CInt(messageType))
             End Function
         End Class
     End Class
