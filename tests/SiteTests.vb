@@ -12,6 +12,12 @@ Public Class SiteTests
         Dim answer As String = Http(SiteUrl & "software.aspx", RequestXml("site-505"))
         Assert.Equal("505", ErrorCode(answer))
         Assert.Contains("You are not allowed to use this service", answer)
+        ' a schema sent inline is not taken: the tables come from the request's own data
+        Dim schema As String = "<request><xs:schema xmlns:xs=""http://www.w3.org/2001/XMLSchema"" xmlns:msdata=""urn:schemas-microsoft-com:xml-msdata"">" &
+            "<xs:element name=""request"" msdata:IsDataSet=""true""><xs:complexType><xs:choice maxOccurs=""unbounded""><xs:element name=""request_param""><xs:complexType>" &
+            "<xs:sequence><xs:element name=""name"" type=""xs:string"" /><xs:element name=""value"" type=""xs:string"" /></xs:sequence></xs:complexType></xs:element>" &
+            "</xs:choice></xs:complexType></xs:element></xs:schema>"
+        Assert.Equal("505", ErrorCode(Http(SiteUrl & "software.aspx", Text.Encoding.UTF8.GetBytes(Text.Encoding.UTF8.GetString(RequestXml("site-505")).Replace("<request>", schema)))))
     End Sub
 
     <Fact>
@@ -39,6 +45,9 @@ Public Class SiteTests
         body.AppendFormat("--{0}{1}Content-Disposition: form-data; name=""upl_configXml""; filename=""r.xml""{1}Content-Type: text/xml{1}{1}{2}{1}--{0}--{1}",
                           boundary, vbCrLf, Text.Encoding.UTF8.GetString(RequestXml("site-sim")))
         Dim answer As String = Http(SiteUrl & "simulator.aspx", Text.Encoding.UTF8.GetBytes(body.ToString), "multipart/form-data; boundary=" & boundary)
+        Assert.Equal("505", ErrorCode(answer))
+        ' the relay goes to this server, whatever host name the browser used
+        answer = Http(SiteUrl & "simulator.aspx", Text.Encoding.UTF8.GetBytes(body.ToString), "multipart/form-data; boundary=" & boundary, "127.0.0.2")
         Assert.Equal("505", ErrorCode(answer))
     End Sub
 

@@ -44,8 +44,9 @@ Public Module Support
             "<ninja_param><name>\SIP\User</name><value>100</value></ninja_param></request>", phoneId))
     End Function
 
-    Public Function Http(url As String, Optional body As Byte() = Nothing, Optional contentType As String = "application/xml") As String
+    Public Function Http(url As String, Optional body As Byte() = Nothing, Optional contentType As String = "application/xml", Optional host As String = Nothing) As String
         Dim req As HttpWebRequest = WebRequest.Create(url)
+        If host IsNot Nothing Then req.Host = host
         If body IsNot Nothing Then
             req.Method = "POST"
             req.ContentType = contentType

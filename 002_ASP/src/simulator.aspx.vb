@@ -40,7 +40,9 @@ Partial Public Class simulator
             ElseIf xmlBytes.Length = 0 Then
                 Response.Write("XML is empty")
             Else
-                Dim full_url As String = Request.Url.ToString().Substring(0, Request.Url.ToString().LastIndexOf("/"))
+                ' software.aspx of this server, at the address the request came in on, whatever host name the browser sent
+                Dim page_url As String = New UriBuilder(Request.Url.Scheme, Request.ServerVariables("LOCAL_ADDR"), Request.Url.Port, Request.Path).Uri.ToString()
+                Dim full_url As String = page_url.Substring(0, page_url.LastIndexOf("/"))
                 Dim req_url As String = String.Format("{0}/software.aspx", full_url)
                 Dim r__ As System.Net.WebRequest = System.Net.WebRequest.Create(req_url)
                 r__.Method = "POST"
@@ -55,54 +57,57 @@ Partial Public Class simulator
                 Try
                     res = r__.GetResponse()
                 Catch ex As System.Net.WebException
-
+                    res = ex.Response
+                    If res Is Nothing Then Response.Write(ex.Message)
                 End Try
 
                 If Not res Is Nothing Then
 
                     Dim resp_stream As IO.Stream = res.GetResponseStream()
                     Dim reader As BinaryReader = New BinaryReader(resp_stream)
-                    Dim content_length As Integer = Convert.ToInt32(res.ContentLength)
-                    Dim filedata As Byte() = reader.ReadBytes(content_length)
+                    Try
+                        Dim content_length As Integer = Convert.ToInt32(res.ContentLength)
+                        Dim filedata As Byte() = reader.ReadBytes(content_length)
 
-                    Dim exe_name As String = "NinjaEnt.exe"
+                        Dim exe_name As String = "NinjaEnt.exe"
 
-                    Dim headers As System.Net.WebHeaderCollection = res.Headers
-                    If Not headers Is Nothing Then
+                        Dim headers As System.Net.WebHeaderCollection = res.Headers
+                        If Not headers Is Nothing Then
 
-                        Dim content_header As String = headers.Get("content-disposition")
-                        If Not content_header Is Nothing AndAlso content_header.Length > 0 Then
-                            Dim split As String() = content_header.Split(New String() {"filename="}, StringSplitOptions.None)
-                            If split.Length > 1 Then
-                                exe_name = split(1)
+                            Dim content_header As String = headers.Get("content-disposition")
+                            If Not content_header Is Nothing AndAlso content_header.Length > 0 Then
+                                Dim split As String() = content_header.Split(New String() {"filename="}, StringSplitOptions.None)
+                                If split.Length > 1 Then
+                                    exe_name = split(1)
+                                End If
+
                             End If
 
                         End If
 
-                    End If
+
+                        If filedata.Length > 0 Then
+                            Response.Clear()
+                            Response.ClearHeaders()
+                            Response.Charset = "utf-8"
+                            Response.Expires = 0
+                            Response.ContentType = res.ContentType
 
 
-                    If filedata.Length > 0 Then
-                        Response.Clear()
-                        Response.ClearHeaders()
-                        Response.Charset = "utf-8"
-                        Response.Expires = 0
-                        Response.ContentType = res.ContentType
-
-
-                        Response.BinaryWrite(filedata)
-                        Response.AddHeader("content-length", Convert.ToString(res.ContentLength))
-                        Response.AddHeader("content-disposition", "attachment;filename=" & exe_name)
-                        Response.AddHeader("content-description", "File Transfer")
-                        Response.AddHeader("content-transfer-encoding", "binary")
-                        Response.AddHeader("expires", "0")
-                        Response.Flush()
-                        Response.Close()
-                    End If
-
-                    reader.Close()
-                    resp_stream.Close()
-                    res.Close()
+                            Response.BinaryWrite(filedata)
+                            Response.AddHeader("content-length", Convert.ToString(res.ContentLength))
+                            Response.AddHeader("content-disposition", "attachment;filename=" & exe_name)
+                            Response.AddHeader("content-description", "File Transfer")
+                            Response.AddHeader("content-transfer-encoding", "binary")
+                            Response.AddHeader("expires", "0")
+                            Response.Flush()
+                            Response.Close()
+                        End If
+                    Finally
+                        reader.Close()
+                        resp_stream.Close()
+                        res.Close()
+                    End Try
 
                 End If
 

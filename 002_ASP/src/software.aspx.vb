@@ -96,7 +96,7 @@ Partial Class software
                     Dim parsedStream As New Xml.XmlTextReader(Request.InputStream)
                     parsedStream.XmlResolver = Nothing
                     incomingParams = New DataSet()
-                    incomingParams.ReadXml(parsedStream)
+                    incomingParams.ReadXml(parsedStream, XmlReadMode.InferSchema)
                     'Save incoming stream for debug\log purposes.
                     If acsLogSave Then
                         Try
@@ -179,7 +179,7 @@ Partial Class software
                     If param("name") > "" AndAlso param("name").ToString.ToLower = "\ProjectSpecial\ACSAuth\Password".ToLower Then
                         _machineWideSettingsAccessACS_Password = param("value")
                     End If
-                    _autoprovParameters.AppendFormat("{0}={1}{2}", param("name"), param("value"), Environment.NewLine)
+                    _autoprovParameters.AppendFormat("{0}={1}{2}", param("name"), param("value").ToString().Replace(vbCr, "").Replace(vbLf, ""), Environment.NewLine)
                 Next
 
                 _machineWideSettingsAccessACS = _machineWideSettingsAccessACS And LicenseModuleEnabledForMainApp
