@@ -18,7 +18,8 @@ Public Class SetupTests
             "<xwcg_group groupId=""g2""><xwcg_param enabled=""0"" value=""off=1"" /><xwcg_param enabled=""1"" value=""video=a=b"" /></xwcg_group>" &
             "<xwcg_codec name=""PCMA"" enabled=""1"" position=""2"" /><xwcg_codec name=""G729"" enabled=""0"" position=""0"" /><xwcg_codec name=""PCMU"" enabled=""1"" position=""1"" />" &
             "<xwcg_video_codec name=""H264"" enabled=""1"" position=""0"" /><xwcg_baseparams_radiobox name=""r1"" />" &
-            "<xwcg_list name=""rtp""><list_item key=""RTP"" position=""0"" /><list_item key=""UDPTL"" position=""1"" /></xwcg_list></res>")
+            "<xwcg_list name=""rtp""><list_item key=""RTP"" position=""0"" /><list_item key=""UDPTL"" position=""1"" /></xwcg_list>" &
+            "<xwcg_list><list_item key=""AUTO"" position=""0"" /></xwcg_list></res>")
         For Each version As String In {"8.4.2", "8.5.1"}
             File.Copy(Path.Combine("..", "templates", version, "SetupTemplate.exe"), Path.Combine(Templates, "Tpl_" & version & ".exe"), True)
         Next
@@ -145,6 +146,7 @@ Public Class SetupTests
         Dim config = AutoprovLibs.v2.Config.GetConfig(True)
         config.LogSoftwareSign = True
         config.LogSoftwarePatchInfo = True
+        config.SignCertificatePassword = "pass word"
         AutoprovLibs.v2.Config.SaveConfig(config)
         File.WriteAllText(certificate, "certificate")
         File.Delete("C:\NinjaAutoprovAppData\software_sign.log")
@@ -153,13 +155,14 @@ Public Class SetupTests
             Setup.PatchSoftwareInfo("setup file.exe", "8.5.1", "8.5.1", "Phone", "Phone", "Phone")
             Assert.False(File.Exists("C:\NinjaAutoprovAppData\software_patch_version.log"))
             Setup.SignSoftware("setup file.exe")
-            Assert.Contains("arguments: sign /v /f " & certificate & " /p CERTIFICATE_PASSWORD", File.ReadAllText("C:\NinjaAutoprovAppData\software_sign.log"))
+            Assert.Contains("arguments: sign /v /f " & certificate & " /p pass word", File.ReadAllText("C:\NinjaAutoprovAppData\software_sign.log"))
             File.Delete(certificate)
             Assert.ThrowsAny(Of Exception)(Sub() Setup.SignSoftware("setup file.exe"))
         Finally
             File.Delete(certificate)
             config.LogSoftwareSign = False
             config.LogSoftwarePatchInfo = False
+            config.SignCertificatePassword = "CERTIFICATE_PASSWORD"
             AutoprovLibs.v2.Config.SaveConfig(config)
         End Try
     End Sub
@@ -176,6 +179,8 @@ Public Class SetupTests
             Assert.Equal(100, sealed.Length)
             Assert.NotEqual(plain, sealed)
             Assert.Equal(plain, HelpersNinjaTools.DecryptBuffer(sealed, "s1", BufferCryptType.bctBlowFish))
+            Assert.Null(HelpersNinjaTools.EncryptBuffer(plain, "s1", CType(9, BufferCryptType)))
+            Assert.Null(HelpersNinjaTools.DecryptBuffer(sealed, "s1", CType(9, BufferCryptType)))
         Next
         Start()
         Dim err As String = "", written As Integer
@@ -198,7 +203,7 @@ Public Class SetupTests
         Assert.Equal(0, XmlParams2.getGroupParams("none").Rows.Count)
         Assert.Equal({"PCMU", "PCMA"}, XmlParams2.getAudioCodecs().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name"))))
         Assert.Equal("H264", XmlParams2.getVideoCodecs().Rows(0)("name"))
-        Assert.Equal({"rtp", "rtp"}, XmlParams2.getLists().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("xwcg_list_Id"))))
+        Assert.Equal({"rtp", "rtp", ""}, XmlParams2.getLists().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("xwcg_list_Id"))))
         Dim nl As String = Environment.NewLine
         Assert.Equal("a=1" & nl & "b=3" & nl & "c=x=4" & nl, XmlParams2.overwriteParams("a=1" & nl & "b=2" & nl & "junk", "b=3" & nl & "c=x=4").ToString)
     End Sub
@@ -216,12 +221,12 @@ Public Class SetupTests
     End Class
 
     <Fact>
-    Public Sub Resources_give_the_placeholder_as_jpeg_and_no_certificate()
+    Public Sub Resources_give_the_placeholder_as_gif_and_no_certificate()
         Dim capture As New Capture
         Dim context As New HttpContext(capture)
         AutoprovLibs.v2.Resources.WriteGifImageToResponse(context, "AutoprovLibs.blank.gif")
         context.Response.Flush()
-        Assert.Equal(New Byte() {&HFF, &HD8}, capture.Body.ToArray().Take(2))
+        Assert.Equal("GIF8", Encoding.ASCII.GetString(capture.Body.ToArray(), 0, 4))
         Assert.ThrowsAny(Of Exception)(Function() AutoprovLibs.v2.Resources.GetFile("signtool_certificate", True, BufferCryptType.bctBlowFish))
     End Sub
 End Class

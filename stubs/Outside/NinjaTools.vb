@@ -30,8 +30,10 @@ Namespace NinjaTools
             End Try
         End Function
 
-        ' AES counter-mode keystream XORed into outBuff: the output is as long as the input, and the same call decrypts
+        ' AES counter-mode keystream XORed into outBuff: the output is as long as the input, and the same call decrypts;
+        ' False for a crypt type it does not know
         Public Function EncryptBuffer(inBuff As Byte(), outBuff As Byte(), salt As String, cryptType As BufferCryptType) As Boolean
+            If cryptType <> BufferCryptType.bctBlowFish Then Return False
             Dim aes = Crypt.Cipher(salt)
             aes.Mode = CipherMode.ECB
             Dim enc = aes.CreateEncryptor(), counter(15) As Byte, keyStream(15) As Byte

@@ -48,9 +48,10 @@ Public Class HelpersNinjaTools
     Public Shared Function EncryptBuffer(ByVal inBuff() As Byte, ByVal salt As String, ByVal cryptType As NinjaTools.BufferCryptType) As Byte()
         Dim ninjaHelper As NinjaTools.NinjaComTools = GetNinjaToolsFromSession()
         ' The component fills a preallocated buffer, so the output is always exactly as long as
-        ' the input.
+        ' the input; Nothing when the component reports failure.
         Dim outBuff(inBuff.Length - 1) As Byte
         Dim ret As Boolean = ninjaHelper.EncryptBuffer(inBuff, outBuff, salt, cryptType)
+        If Not ret Then Return Nothing
         Return outBuff
     End Function
 
@@ -58,6 +59,7 @@ Public Class HelpersNinjaTools
         Dim ninjaHelper As NinjaTools.NinjaComTools = GetNinjaToolsFromSession()
         Dim outBuff(inBuff.Length - 1) As Byte
         Dim ret As Boolean = ninjaHelper.DecryptBuffer(inBuff, outBuff, salt, cryptType)
+        If Not ret Then Return Nothing
         Return outBuff
     End Function
 

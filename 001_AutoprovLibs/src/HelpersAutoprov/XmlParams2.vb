@@ -192,7 +192,7 @@ Public Class XmlParams2
       Dim listsKeyIDs As New ArrayList()
       Dim listNames_ds As DataTable = ds.Tables("xwcg_list")
       For Each dr As DataRow In listNames_ds.Rows
-        listsKeyIDs.Add(New String() {CStr(dr("xwcg_list_Id")), CStr(dr("name"))})
+        listsKeyIDs.Add(New String() {CStr(dr("xwcg_list_Id")), dr("name").ToString()})
       Next
 
       'проходим по таблице list_item и добавляем свойство "name" сравнивая колонку ключа с таблицей list_name

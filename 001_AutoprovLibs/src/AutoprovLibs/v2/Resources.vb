@@ -10,9 +10,9 @@ Namespace AutoprovLibs.v2
         Public Shared Sub WriteGifImageToResponse(ByVal context As HttpContext, ByVal resourcePath As String)
             Dim response As HttpResponse = context.Response
             Dim assembly As Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-            Dim resourceStream As IO.Stream = assembly.GetManifestResourceStream(resourcePath)
-            Dim image As Drawing.Image = Drawing.Image.FromStream(resourceStream)
-            image.Save(context.Response.OutputStream, Drawing.Imaging.ImageFormat.Jpeg)
+            Using resourceStream As IO.Stream = assembly.GetManifestResourceStream(resourcePath), image As Drawing.Image = Drawing.Image.FromStream(resourceStream)
+                image.Save(context.Response.OutputStream, Drawing.Imaging.ImageFormat.Gif)
+            End Using
         End Sub
 
         Public Shared Function GetFile(ByVal resourceName As String, ByVal encrypted As Boolean, ByVal cryptType As BufferCryptType) As Byte()
@@ -22,7 +22,7 @@ Namespace AutoprovLibs.v2
                 cachedData = CType(resourceMan.GetObject(resourceName), Byte())
             Catch ex As Exception
             End Try
-            If Not cachedData Is Nothing Then cachedData = HelpersAutoprov.HelpersNinjaTools.DecryptBuffer(cachedData, "", cryptType)
+            If Not cachedData Is Nothing AndAlso encrypted Then cachedData = HelpersAutoprov.HelpersNinjaTools.DecryptBuffer(cachedData, "", cryptType)
             Return cachedData
         End Function
 

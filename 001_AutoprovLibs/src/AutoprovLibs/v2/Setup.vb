@@ -437,7 +437,7 @@ Namespace AutoprovLibs.v2
 
             Dim signToolFilePath As String = Path.Combine("C:\NinjaAutoprovAppData\", "signtool.exe")
             Dim signToolArgs0 As String = String.Format("/f {0}", QuoteArgument(certificateFilePath))
-            Dim signToolArgs1 As String = String.Format("/p {0}", "CERTIFICATE_PASSWORD")
+            Dim signToolArgs1 As String = String.Format("/p {0}", QuoteArgument(Config.GetConfig(False).SignCertificatePassword))
             Dim signToolArgs2 As String = String.Format("/t {0}", "http://timestamp.comodoca.com/authenticode")
             Dim signToolArgs3 As String = QuoteArgument(pathFileToSign)
             Dim signToolArguments As String = String.Format("sign /v {0} {1} {2} {3}", signToolArgs0, signToolArgs1, signToolArgs2, signToolArgs3)

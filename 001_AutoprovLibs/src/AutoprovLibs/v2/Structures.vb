@@ -7,6 +7,8 @@ Namespace AutoprovLibs.v2.Structures
         Public AutoBackupTimer, PollCounterTimer, DbBackupTimer, DbBackupMaxCount As Integer
         Public dbConnections As New List(Of dbConnection)
         Public ServerSyncs As New List(Of ServerSync)
+        ' the password of the code-signing certificate, which signtool is given
+        Public SignCertificatePassword As String = "CERTIFICATE_PASSWORD"
 
         Public Class dbConnection
             Public Index As Integer
