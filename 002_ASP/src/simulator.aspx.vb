@@ -5,7 +5,6 @@ Imports HelpersObnorelPublic
 Imports System.Text
 Imports AutoprovLibs.v2.Database
 Imports AutoprovLibs.v2.Structures
-Imports HelpersObnorelPublic.HelpersString
 
 Partial Public Class simulator
     Inherits System.Web.UI.Page

@@ -1,6 +1,5 @@
 Imports HelpersObnorelPublic
 Imports AutoprovLibs.v1.KeysLicense.Autoprovisioning
-Imports AutoprovLibs.v1.Structures
 Imports HelpersAutoprov.Enums
 
 Namespace HelpersAutoprov

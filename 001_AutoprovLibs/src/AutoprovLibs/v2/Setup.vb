@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Text
 Imports System.Web
 Imports HelpersAutoprov
-Imports HelpersAutoprov.Params
 Imports HelpersObnorelPublic
 
 Namespace AutoprovLibs.v2
