@@ -103,7 +103,6 @@ Partial Class software
                             logFile = System.IO.Path.Combine(acsLogSaveFolder, String.Format("{0}_REQUEST_external.xml", Format(Now, "yyyyMMdd_HHmmss")))
                             incomingParams.WriteXml(logFile, XmlWriteMode.IgnoreSchema)
                         Catch ex As Exception
-                            Dim msg As String = ex.Message
                         End Try
                     End If
                 Catch ex As Exception

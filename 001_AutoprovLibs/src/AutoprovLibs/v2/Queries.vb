@@ -73,7 +73,7 @@ Namespace AutoprovLibs.v2
                 ' inner call asks for GlobalError, so it cannot fall back again and the recursion
                 ' stops after one level.
                 If ((params = "") And paramsType = AutoprovConsts.ParamsTypes.ErrorParams And Not messageType = AutoprovConsts.MessageTypes.GlobalError) Then
-                    params = GetParams("", CType(0, String), AutoprovConsts.ParamsTypes.ErrorParams, AutoprovConsts.MessageTypes.GlobalError)
+                    params = GetParams("", "0", AutoprovConsts.ParamsTypes.ErrorParams, AutoprovConsts.MessageTypes.GlobalError)
                 End If
 
                 Return params

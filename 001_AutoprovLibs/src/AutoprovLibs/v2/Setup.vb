@@ -401,7 +401,7 @@ Namespace AutoprovLibs.v2
                 myProcessStartInfo.RedirectStandardError = True
                 myProcess.StartInfo = myProcessStartInfo
 
-                Dim started As Boolean = myProcess.Start()
+                myProcess.Start()
                 myProcess.WaitForExit()
                 myProcess.Dispose()
                 myProcess.Close()
