@@ -43,18 +43,18 @@ Partial Public Class simulator
                 Dim page_url As String = New UriBuilder(Request.Url.Scheme, Request.ServerVariables("LOCAL_ADDR"), Request.Url.Port, Request.Path).Uri.ToString()
                 Dim full_url As String = page_url.Substring(0, page_url.LastIndexOf("/"))
                 Dim req_url As String = String.Format("{0}/software.aspx", full_url)
-                Dim r__ As System.Net.WebRequest = System.Net.WebRequest.Create(req_url)
-                r__.Method = "POST"
-                r__.ContentType = "application/xml"
-                r__.ContentLength = xmlBytes.Length
-                Dim myReq = r__.GetRequestStream()
-                myReq.Write(xmlBytes, 0, xmlBytes.Length)
-                myReq.Flush()
-                myReq.Close()
+                Dim webRequest As System.Net.WebRequest = System.Net.WebRequest.Create(req_url)
+                webRequest.Method = "POST"
+                webRequest.ContentType = "application/xml"
+                webRequest.ContentLength = xmlBytes.Length
+                Dim requestStream = webRequest.GetRequestStream()
+                requestStream.Write(xmlBytes, 0, xmlBytes.Length)
+                requestStream.Flush()
+                requestStream.Close()
 
                 Dim res As System.Net.WebResponse = Nothing
                 Try
-                    res = r__.GetResponse()
+                    res = webRequest.GetResponse()
                 Catch ex As System.Net.WebException
                     res = ex.Response
                     If res Is Nothing Then Response.Write(ex.Message)

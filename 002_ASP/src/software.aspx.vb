@@ -76,14 +76,14 @@ Partial Class software
             Dim paramsSIP As DataRow
             Dim _autoprovParameters As Text.StringBuilder
             Dim _organizationName As String
-            Dim _setupIcon As Byte()
+            Dim _softwareBuffer As Byte()
             Dim _setupTemplate As String
             Dim _setupTemplateSoftwareType As Integer
             Dim _setupIsBrand As Boolean
             Dim _phoneDisplayName As String
             Dim _fileName As String
             Dim _compileOutput As String
-            Dim _OutputAspx As String
+            Dim _downloadFileName As String
             Dim _appliedTemplateName As String
             Dim _acsEnabled As Boolean
             Dim _apr As Byte()
@@ -216,11 +216,11 @@ Partial Class software
                     End If
                 Next
 
-                _setupIcon = Nothing
+                _softwareBuffer = Nothing
                 _setupTemplate = "" : _setupTemplateSoftwareType = 0
                 HelpersAutoprov.SoftwareNEW.SetSoftwareTemplateInfo(currentScheme.setupTemplate, brandName, _setupTemplate, _setupTemplateSoftwareType)
 
-                _OutputAspx = ""
+                _downloadFileName = ""
 
                 _setupIsBrand = currentScheme.isBrand And _license.enableBranding
 
@@ -242,7 +242,7 @@ Partial Class software
                 End If
                 Try
                     Dim signSoftware = _license.enableSignSoftware
-                    BuildPhoneSfx(_compileOutput, _setupIcon, _OutputAspx, False, _apr,
+                    BuildPhoneSfx(_compileOutput, _softwareBuffer, _downloadFileName, False, _apr,
                                   _softwareFolder, _setupTemplate, _setupTemplateSoftwareType, request_phoneGUID,
                                   brandName, _setupIsBrand, _phoneDisplayName, _fileName, paramsSIP_params,
                                   OutputSotwareType.EXE, signSoftware)
@@ -255,7 +255,7 @@ Partial Class software
                     ResponseErrorXML(ResponseErrorType.Error_while_compiling_brand, acsLogSave, acsLogSaveFolder, _compileOutput & Chr(13) & Chr(13) & ex.Message)
                     Exit Sub
                 End Try
-                If _setupIcon Is Nothing OrElse _setupIcon.Length = 0 Then
+                If _softwareBuffer Is Nothing OrElse _softwareBuffer.Length = 0 Then
                     'Software buffer is empty
                     ResponseErrorXML(ResponseErrorType.Software_buffer_is_empty, acsLogSave, acsLogSaveFolder)
                     Exit Sub
@@ -263,9 +263,9 @@ Partial Class software
                 If Not _fileName.EndsWith(".exe") Then _
                    _fileName &= ".exe"
 
-                If ConfigManager.LOG_REQUESTS Then Log.WriteLine(_tmp_log_path, "ManageRequestInputStream()", String.Format("SUCCESS: Response length {0} bytes", _setupIcon.Length))
+                If ConfigManager.LOG_REQUESTS Then Log.WriteLine(_tmp_log_path, "ManageRequestInputStream()", String.Format("SUCCESS: Response length {0} bytes", _softwareBuffer.Length))
 
-                HTTP.ResponseBYTE(_setupIcon, _fileName, HTTP.ResponseType.RT_octetStream, Nothing)
+                HTTP.ResponseBYTE(_softwareBuffer, _fileName, HTTP.ResponseType.RT_octetStream, Nothing)
             Catch ex As Exception
                 ResponseErrorXML(ResponseErrorType.Exception, acsLogSave, acsLogSaveFolder, ex.Message)
                 Exit Sub

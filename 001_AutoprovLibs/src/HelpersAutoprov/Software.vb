@@ -64,7 +64,7 @@ Namespace HelpersAutoprov
         End Function
 
         ' Deletes the temp folders of earlier builds; one written to in the last hour may be in use.
-        Public Shared Sub RemoveOldTempFolder___XXX(softwareFolderPath As String)
+        Public Shared Sub RemoveOldTempFolder(softwareFolderPath As String)
             Dim tempDir As New DirectoryInfo(Path.Combine(softwareFolderPath, "Temp\"))
             If Not tempDir.Exists Then Return
             For Each di As DirectoryInfo In tempDir.GetDirectories()

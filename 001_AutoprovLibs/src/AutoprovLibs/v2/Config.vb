@@ -83,12 +83,12 @@ Namespace AutoprovLibs.v2
         End Function
 
         Private Shared Function CreateNewDefaultConfig() As Structures.Config
-            Dim tordeBexSyncList As New List(Of Structures.Config.ServerSync)
-            With tordeBexSyncList
+            Dim serverSyncList As New List(Of Structures.Config.ServerSync)
+            With serverSyncList
                 .Add(New Structures.Config.ServerSync With {.Enabled = False, .Type = AutoprovConsts.SyncServiceType.PhoneLicensesSync, .TimeStamp = Consts.Config.Sync.PhoneLicenses.TimeStamp, .Description = Consts.Config.Sync.PhoneLicenses.Description, .IsBgTask = False, .BgTaskTimerInMinutes = 2, .SaveXmlResults = False, .XmlResultsFolder = Consts.Config.Sync.PhoneLicenses.XmlResultsFolder})
             End With
 
-            Dim ConfigObj As New Structures.Config With {.AppInit = False, .AppCheckDB = True, .dbConnections = New List(Of Structures.Config.dbConnection), .AutoBackup = False, .AutoBackupTimer = 0, .PollCounterTimer = 120, .DbBackupEnabled = True, .DbBackupTimer = 1440, .DbBackupMaxCount = 10, .LogLicenseValidation = False, .LogSoftwareSign = False, .LogSoftwarePatchInfo = False, .ServerSyncs = tordeBexSyncList}
+            Dim ConfigObj As New Structures.Config With {.AppInit = False, .AppCheckDB = True, .dbConnections = New List(Of Structures.Config.dbConnection), .AutoBackup = False, .AutoBackupTimer = 0, .PollCounterTimer = 120, .DbBackupEnabled = True, .DbBackupTimer = 1440, .DbBackupMaxCount = 10, .LogLicenseValidation = False, .LogSoftwareSign = False, .LogSoftwarePatchInfo = False, .ServerSyncs = serverSyncList}
             ' The defaults are written to disk and cached; a failed save is ignored and the
             ' defaults are still returned.
             SaveConfig(ConfigObj)

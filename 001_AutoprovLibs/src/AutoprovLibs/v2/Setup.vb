@@ -50,7 +50,7 @@ Namespace AutoprovLibs.v2
                 softwareFolderPath = "C:\NinjaAutoprovAppData\Setups\"
             End If
 
-            Software.RemoveOldTempFolder___XXX(softwareFolderPath)
+            Software.RemoveOldTempFolder(softwareFolderPath)
 
             'temp folder (for preventing clashes when more users are trying to access this procedure)
             Dim tmpFolderName As String = Common.NewGUID(16)
@@ -251,12 +251,12 @@ Namespace AutoprovLibs.v2
                     End If
 
                     'getting setup-related info version and product information
-                    Dim setupInterpreter As FileVersionInfo = FileVersionInfo.GetVersionInfo(setupExeName)
+                    Dim setupVersionInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(setupExeName)
                     Dim versionName As String = ""
                     Dim versionFile As String = ""
-                    If setupInterpreter IsNot Nothing Then
-                        versionName = Replace(setupInterpreter.ProductVersion, " ", "")
-                        versionFile = Replace(setupInterpreter.FileVersion, " ", "")
+                    If setupVersionInfo IsNot Nothing Then
+                        versionName = Replace(setupVersionInfo.ProductVersion, " ", "")
+                        versionFile = Replace(setupVersionInfo.FileVersion, " ", "")
                     End If
 
                     ' setup desktop installer
