@@ -264,7 +264,7 @@ Namespace AutoprovLibs.v2
                     Dim setupTitle As String = String.Format("{0}.{1}", versionName, versionFile)
 
                     'writing the archive
-                    If bufferOutputType > 0 Then
+                    If bufferOutputType > OutputSotwareType.NotSet Then
                         ' writing on buffer based on the output type
                         downloadFileName = sfxName
 
